@@ -102,7 +102,7 @@ Public Class webAppContainer
                 Exit Do
             Loop
             My.Computer.FileSystem.CopyFile(Application.StartupPath & "\models\" & sfileArray(1), sfilepdf)
-            Process.Start(sfilepdf)
+            If Environment.OSVersion.Platform = PlatformID.Unix Then Process.Start("xdg-open", Chr(34) & sfilepdf.Replace("\", "/") & Chr(34)) Else Process.Start(sfilepdf)
         End If
     End Sub
     Private Sub launchPdf()
@@ -124,7 +124,7 @@ Public Class webAppContainer
             Exit Do
         Loop
         My.Computer.FileSystem.WriteAllBytes(sfilepdf, System.Convert.FromBase64String(sb64), False)
-        Process.Start(sfilepdf)
+        If Environment.OSVersion.Platform = PlatformID.Unix Then Process.Start("xdg-open", Chr(34) & sfilepdf.Replace("\", "/") & Chr(34)) Else Process.Start(sfilepdf)
     End Sub
     Private Sub launchPdf2Jpeg()
         On Error GoTo EndWithError
@@ -351,7 +351,7 @@ EndWithError:
     ' Message de fermeture
     '--------------------------------------------------------------------------------
     Private Sub webAppContainer_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
-        WebBrowser1.Document.Window.DomWindow.execscript("autoSave()", "JScript")
+        WebBrowser1.Document.InvokeScript("autoSave")
         If MsgBox("Avant de quitter l'application, assurez-vous de bien avoir enregistré votre projet. Confirmez-vous la sortie ?",
                MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, Me.Text) = MsgBoxResult.No Then
             e.Cancel = True
