@@ -26,21 +26,22 @@ Public Class pdfPageSelector
                         "_' scrollerWidth=_'" & scrollerWidth + 1 & _
                         "_' scrollerHeight=_'" & scrollerHeight & _
                         "_' switchColumns=_'1_' algn=_'0_' blurme=_'1_' ></settings>")
+        toXml(TitleData, "<items>")
         ' File Read Loop
         Dim imgCount = 0
         For i = 1 To 100
             ' Page 7 of "report" is looked up as "report0007.jpg". The scan stops at the first
             ' missing page and never goes past 100.
-            jpeg = Dir(Application.StartupPath & "\pdf2jpeg\" & pdf & Format(i, "0000") & ".jpg")
+            jpeg = Dir(Application.StartupPath & "\pdf2Jpeg\" & pdf & Format(i, "0000") & ".jpg")
             If Len(jpeg) = 0 Then
                 Exit For
             End If
             toXml(TitleData, "<news title=_'page " & i & "_'")
             toXml(TitleData, "subtitle=_'_cliquez ici pour visualiser la page_'")
-            toXml(TitleData, "picture=_'../pdf2jpeg/" & jpeg & "_'")
+            toXml(TitleData, "picture=_'../pdf2Jpeg/" & jpeg & "_'")
             toXml(TitleData, "date=_'_'")
             toXml(TitleData, "bigTitle=_'" & pdf & " page " & i & "_'")
-            toXml(TitleData, "bigPicture=_'../pdf2jpeg/" & jpeg & "_'>")
+            toXml(TitleData, "bigPicture=_'../pdf2Jpeg/" & jpeg & "_'>")
             toXml(TitleData, "<description><![CDATA[<p></p>")
             toXml(TitleData, "<b>>>>>>  </b> <a target=_'_parent_' href= _'pdfpage-" & i & "_'><u>cliquez ici pour charger cette page</u></a>")
             toXml(TitleData, "]]>")
@@ -62,7 +63,7 @@ Public Class pdfPageSelector
         Else
             jpeg = Replace(pdf, ".pdf", ".jpg", , , CompareMethod.Text)
             Hide()
-            RaiseEvent launchRaster(Application.StartupPath & "\pdf2jpeg\" & jpeg & ".jpg")
+            RaiseEvent launchRaster(Application.StartupPath & "\pdf2Jpeg\" & jpeg & ".jpg")
             Return False
         End If
     End Function
@@ -71,7 +72,7 @@ Public Class pdfPageSelector
         ' The feed text marks each double quote as _', so that sequence must not appear in any
         ' other sense in text passed here.
         xml = Replace(xml, "_'", Chr(34), , , CompareMethod.Text)
-        Print(hfile, xml)
+        PrintLine(hfile, xml)
     End Sub
 
     Private Sub WebBrowser1_Navigating(sender As Object, e As System.Windows.Forms.WebBrowserNavigatingEventArgs) Handles WebBrowser1.Navigating
@@ -83,7 +84,7 @@ Public Class pdfPageSelector
             ' Cancelling keeps the browser on the gallery while the image is reported instead.
             e.Cancel = True
             Dim pdf As String = WebBrowser1.Tag
-            Dim jpeg = Application.StartupPath & "\pdf2jpeg\" & pdf & Format(pos, "0000") & ".jpg"
+            Dim jpeg = Application.StartupPath & "\pdf2Jpeg\" & pdf & Format(pos, "0000") & ".jpg"
             Hide()
             RaiseEvent launchRaster(jpeg)
         End If

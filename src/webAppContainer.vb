@@ -152,7 +152,8 @@ Public Class webAppContainer
                 If FileLen(imgSource) = FileLen(imgBase) Then
                     imgTestCache = Replace(imgSource, ".pdf", "*.jpg", 1, , CompareMethod.Text)
                     existJpg = Not (Dir$(imgTestCache, FileAttribute.Normal) = "")
-
+                Else
+                    existJpg = False
                 End If
             End If
             If Not existJpg Then imgTestCache = PDFtoJpeg(imgSource)
@@ -181,7 +182,7 @@ EndWithError:
         WebBrowser1.Focus()
         If Not (Dir$(jpeg, FileAttribute.Normal) = "") Then
             Dim sx As String = System.Convert.ToBase64String(My.Computer.FileSystem.ReadAllBytes(jpeg))
-            WebBrowser1.Document.Window.DomWindow.execscript("rasterFromEncodedImage('" & sx & "')", "JScript")
+            WebBrowser1.Document.InvokeScript("rasterFromEncodedImage", New Object() {sx})
         End If
     End Sub
     Private Sub exitPDF()
@@ -214,6 +215,7 @@ EndWithError:
 
             'initiate the startinfo object
             Dim oInfo As New System.Diagnostics.ProcessStartInfo(cmdline)
+            If Environment.OSVersion.Platform = PlatformID.Unix Then oInfo = New ProcessStartInfo("sh", Chr(34) & cmdline.Replace("\", "/") & Chr(34))
             oInfo.RedirectStandardError = True
             oInfo.RedirectStandardOutput = True
 

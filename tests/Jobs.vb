@@ -8,9 +8,15 @@ Public Class Jobs
 
     Private ReadOnly form As New webAppContainer()
     Private ReadOnly opened As String = Path.GetTempFileName()
+    Private ReadOnly printed As New StringWriter()
+    Private ReadOnly console As TextWriter = System.Console.Out
 
     Public Sub New()
         Environment.SetEnvironmentVariable("OPENER_LOG", opened)
+        System.Console.SetOut(printed)
+        For Each made As String In Directory.GetFiles(Folder("doc")).Concat(Directory.GetFiles(Folder("pdf2Jpeg")))
+            File.Delete(made)
+        Next
         form.Show()
         Application.DoEvents()
     End Sub
@@ -35,16 +41,32 @@ Public Class Jobs
         Return File.ReadAllText(opened).Trim()
     End Function
 
-    ' Answers the next message box from another thread, as a user would.
-    Private Shared Sub Answer(result As DialogResult)
+    ' Once a form of this type shows, acts on it from another thread, as a user would.
+    Private Sub WhenShown(typeName As String, act As Action(Of Form))
         Threading.Tasks.Task.Run(Sub()
-                                     Dim box As Form = Nothing
-                                     While box Is Nothing
+                                     While Not form.IsDisposed
                                          Threading.Thread.Sleep(100)
-                                         box = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm")
+                                         Dim shown As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = typeName AndAlso f.Visible)
+                                         If shown IsNot Nothing Then
+                                             act(shown)
+                                             Exit While
+                                         End If
                                      End While
-                                     box.BeginInvoke(Sub() box.DialogResult = result)
                                  End Sub)
+    End Sub
+
+    Private Sub Answer(result As DialogResult)
+        WhenShown("MessageBoxForm", Sub(box) box.BeginInvoke(Sub() box.DialogResult = result))
+    End Sub
+
+    ' Sends a PDF of so many pages (each its own square) as raster, and clicks this link in the gallery.
+    Private Sub Raster(name As String, pages As Integer, link As String)
+        Dim pdf As String = Path.GetTempFileName()
+        Dim squares As IEnumerable(Of String) = Enumerable.Range(1, pages).Select(Function(n) $"0 0 {n}00 {n}00 rectfill showpage")
+        Process.Start("gs", $"-q -sDEVICE=pdfwrite -o {pdf} -c ""{String.Join(" ", squares)}""").WaitForExit()
+        Load("", Convert.ToBase64String(File.ReadAllBytes(pdf)), name)
+        WhenShown("pdfPageSelector", Sub(gallery) Browser.Click(link))
+        Browser.Click("pdf2Jpeg.html")
     End Sub
 
     Private ReadOnly Property Page As WebBrowser
@@ -103,7 +125,6 @@ Public Class Jobs
 
     <Fact>
     Public Sub RequestsWithBadNamesWriteNothing()
-        File.Delete(Folder("doc/localdata.csv"))
         Load("..\x.pdf", "eA==")
         Browser.Click("launchPdf.html")
         Load("..\x.xls|model.xls", "eA==")
@@ -118,8 +139,6 @@ Public Class Jobs
 
     <Fact>
     Public Sub ClosingSavesThenAsksForConfirmation()
-        Dim printed As New StringWriter()
-        Console.SetOut(printed)
         Answer(DialogResult.No)
         form.Close()
         Assert.Contains("script: eval ('autoSave()');", printed.ToString())
@@ -129,7 +148,42 @@ Public Class Jobs
         Assert.True(form.IsDisposed)
     End Sub
 
+    <Fact>
+    Public Sub Pdf2JpegSendsTheChosenPage()
+        Raster("three.pdf", 3, "pdfpage-2")
+        Dim page2 As String = Convert.ToBase64String(File.ReadAllBytes(Folder("pdf2Jpeg/three0002.jpg")))
+        Assert.Contains($"script: eval ('rasterFromEncodedImage(""{page2}"")');", printed.ToString())
+        Assert.Equal(3, Xml.Linq.XDocument.Load(Folder("nav/pdfpages.xml")).Descendants("news").Count())
+        Assert.Equal("melreLia [1.0.0]", form.Text)
+    End Sub
+
+    <Fact>
+    Public Sub Pdf2JpegConvertsOnlyANewPdf()
+        Raster("same.pdf", 3, "pdfpage-1")
+        File.WriteAllText(Folder("pdf2Jpeg/same0001.jpg"), "kept")
+        Raster("same.pdf", 3, "pdfpage-1")
+        Assert.Contains("script: eval ('rasterFromEncodedImage(""a2VwdA=="")');", printed.ToString())
+        Raster("same.pdf", 2, "pdfpage-1")
+        Assert.NotEqual("kept", File.ReadAllText(Folder("pdf2Jpeg/same0001.jpg")))
+        Assert.False(File.Exists(Folder("pdf2Jpeg/same0003.jpg")))
+    End Sub
+
+    <Fact>
+    Public Sub Pdf2JpegWithoutNumberedPagesSendsTheJpg()
+        Dim settings As String = Folder("nav/settings.ini")
+        Dim shipped As String = File.ReadAllText(settings)
+        File.WriteAllText(settings, shipped & "pdf2jpeg=cp $pdf $jpg" & vbLf)
+        Using other As New webAppContainer()
+            File.WriteAllText(settings, shipped)
+            other.Show()
+            Raster("whole.pdf", 1, "pdfpage-1")
+        End Using
+        Dim whole As String = Convert.ToBase64String(File.ReadAllBytes(Folder("pdf2Jpeg/whole.jpg")))
+        Assert.Contains($"script: eval ('rasterFromEncodedImage(""{whole}"")');", printed.ToString())
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
+        System.Console.SetOut(console)
         form.Dispose()
     End Sub
 End Class
