@@ -178,7 +178,7 @@ EndWithError:
 
     Private Sub launchRaster(jpeg As String)
         mPDF.Hide()
-        mPDF.Dispose()
+        mPDF.Close()
         WebBrowser1.Focus()
         If Not (Dir$(jpeg, FileAttribute.Normal) = "") Then
             Dim sx As String = System.Convert.ToBase64String(My.Computer.FileSystem.ReadAllBytes(jpeg))

@@ -155,6 +155,7 @@ Public Class Jobs
         Assert.Contains($"script: eval ('rasterFromEncodedImage(""{page2}"")');", printed.ToString())
         Assert.Equal(3, Xml.Linq.XDocument.Load(Folder("nav/pdfpages.xml")).Descendants("news").Count())
         Assert.Equal("melreLia [1.0.0]", form.Text)
+        Assert.True(form.Enabled)
     End Sub
 
     <Fact>
