@@ -9,7 +9,7 @@ Public Class Jobs
     Private ReadOnly form As New webAppContainer()
     Private ReadOnly opened As String = Path.GetTempFileName()
     Private ReadOnly printed As New StringWriter()
-    Private ReadOnly console As TextWriter = System.Console.Out
+    Private ReadOnly standardOutput As TextWriter = System.Console.Out
 
     Public Sub New()
         Environment.SetEnvironmentVariable("OPENER_LOG", opened)
@@ -131,6 +131,8 @@ Public Class Jobs
         Browser.Click("launchExcel.html")
         Load("out.xls", "eA==")
         Browser.Click("launchExcel.html")
+        Load("", "eA==", "..\x.pdf")
+        Browser.Click("pdf2Jpeg.html")
         Assert.False(File.Exists(Folder("x.pdf")))
         Assert.False(File.Exists(Folder("x.xls")))
         Assert.False(File.Exists(Folder("doc/localdata.csv")))
@@ -184,7 +186,7 @@ Public Class Jobs
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        System.Console.SetOut(console)
+        System.Console.SetOut(standardOutput)
         form.Dispose()
     End Sub
 End Class
