@@ -111,7 +111,7 @@ Public Class webAppContainer
         Dim nbAttempt As Integer = 0
         WebBrowser1.Document.GetElementById("data").InnerHtml = ""
         sfilepdf = Application.StartupPath & "\doc\" & sfilepdf
-        If Not IsInFolder(Application.StartupPath & "\doc\", sfilepdf) Then Exit Sub
+        If Not IsInFolder(Application.StartupPath & "\doc\", sfilepdf) OrElse Not sfilepdf.EndsWith(".pdf", StringComparison.OrdinalIgnoreCase) Then Exit Sub
         Dim sfilebase As String = sfilepdf
         Do
             Try
