@@ -209,6 +209,12 @@ EndWithError:
 
     End Function
 
+    ' Nom entre guillemets pour l'interpréteur du .BAT : sh sous Unix, cmd ailleurs.
+    Private Function Quoted(ByVal sName As String) As String
+        If Environment.OSVersion.Platform = PlatformID.Unix Then Return "'" & sName.Replace("'", "'\''") & "'"
+        Return Chr(34) & sName.Replace("%", "%%") & Chr(34)
+    End Function
+
     Private Sub ExecBatch(ByVal cmdline As String)
         Try
             Dim oProc As System.Diagnostics.Process
@@ -278,8 +284,8 @@ EndWithError:
 
         FileOpen(self, sBatFile, OpenMode.Output)
         sBat = appPdf2JpegCommand
-        sBat = sBat.Replace("$pdf", sNomPDFcourt)
-        sBat = sBat.Replace("$jpg", sNomJPEG)
+        sBat = sBat.Replace("$pdf", Quoted(sNomPDFcourt))
+        sBat = sBat.Replace("$jpg", Quoted(sNomJPEG))
         Print(self, sBat)
 
         ' Fermer le fichier.

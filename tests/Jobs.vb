@@ -155,8 +155,8 @@ Public Class Jobs
 
     <Fact>
     Public Sub Pdf2JpegSendsTheChosenPage()
-        Raster("three.pdf", 3, "pdfpage-2")
-        Dim page2 As String = Convert.ToBase64String(File.ReadAllBytes(Folder("pdf2Jpeg/three0002.jpg")))
+        Raster("three pages.pdf", 3, "pdfpage-2")
+        Dim page2 As String = Convert.ToBase64String(File.ReadAllBytes(Folder("pdf2Jpeg/three pages0002.jpg")))
         Assert.Contains($"script: eval ('rasterFromEncodedImage(""{page2}"")');", printed.ToString())
         Assert.Equal(3, Xml.Linq.XDocument.Load(Folder("nav/pdfpages.xml")).Descendants("news").Count())
         Assert.Equal("melreLia [1.0.0]", form.Text)
