@@ -233,6 +233,8 @@ EndWithError:
 
             'start the procees
             oProc = Process.Start(oInfo)
+            oProc.BeginOutputReadLine()
+            oProc.BeginErrorReadLine()
             oProc.WaitForExit()
             oProc.Close()
         Catch ex As Exception
