@@ -96,7 +96,7 @@ Public Class webAppContainer
                     If My.Computer.FileSystem.FileExists(sfilepdf) Then My.Computer.FileSystem.DeleteFile(sfilepdf)
                 Catch ex As Exception
                     nbAttempt += 1
-                    sfilepdf = sfilebase.Replace(".xls", "~" & nbAttempt & ".xls")
+                    sfilepdf = sfilebase.Insert(sfilebase.Length - System.IO.Path.GetExtension(sfilebase).Length, "~" & nbAttempt)
                     Continue Do
                 End Try
                 Exit Do
@@ -118,7 +118,7 @@ Public Class webAppContainer
                 If My.Computer.FileSystem.FileExists(sfilepdf) Then My.Computer.FileSystem.DeleteFile(sfilepdf)
             Catch ex As Exception
                 nbAttempt += 1
-                sfilepdf = sfilebase.Replace(".pdf", "~" & nbAttempt & ".pdf")
+                sfilepdf = sfilebase.Insert(sfilebase.Length - System.IO.Path.GetExtension(sfilebase).Length, "~" & nbAttempt)
                 Continue Do
             End Try
             Exit Do
