@@ -49,6 +49,7 @@ Public Class webAppContainer
     End Sub
 
     Private Sub startUI()
+        Randomize()
         Dim sql As String = appUrl & "?desktop=true&pdf=true&lang=" & appLanguage & "&nocache=" & CInt(Math.Ceiling(Rnd() * 20000))
         WebBrowser1.Navigate(sql)
         WebBrowser1.Visible = True
