@@ -50,8 +50,8 @@ Public Class webAppContainer
 
     Private Sub startUI()
         Randomize()
-        Dim sql As String = appUrl & "?desktop=true&pdf=true&lang=" & appLanguage & "&nocache=" & CInt(Math.Ceiling(Rnd() * 20000))
-        WebBrowser1.Navigate(sql)
+        Dim url As String = appUrl & "?desktop=true&pdf=true&lang=" & appLanguage & "&nocache=" & CInt(Math.Ceiling(Rnd() * 20000))
+        WebBrowser1.Navigate(url)
         WebBrowser1.Visible = True
     End Sub
 
@@ -77,33 +77,33 @@ Public Class webAppContainer
     End Sub
 
     Private Sub launchExcel()
-        Dim sfilepdf As String = WebBrowser1.Document.GetElementById("file").InnerHtml
+        Dim sfileXls As String = WebBrowser1.Document.GetElementById("file").InnerHtml
         Dim sb64 As String = WebBrowser1.Document.GetElementById("data").InnerHtml
-        Dim sfileJson As String = Application.StartupPath & "\doc\" & "localdata.csv"
-        Dim sfileArray As String() = sfilepdf.Split("|")
+        Dim sfileCsv As String = Application.StartupPath & "\doc\" & "localdata.csv"
+        Dim sfileArray As String() = sfileXls.Split("|")
         Dim nbAttempt As Integer = 0
         WebBrowser1.Document.GetElementById("data").InnerHtml = ""
         If sfileArray.Length = 2 Then
-            sfilepdf = Application.StartupPath & "\doc\" & sfileArray(0)
-            If Not IsInFolder(Application.StartupPath & "\doc\", sfilepdf) OrElse
+            sfileXls = Application.StartupPath & "\doc\" & sfileArray(0)
+            If Not IsInFolder(Application.StartupPath & "\doc\", sfileXls) OrElse
                Not IsInFolder(Application.StartupPath & "\models\", Application.StartupPath & "\models\" & sfileArray(1)) Then
                 Exit Sub
             End If
-            Dim sfilebase As String = sfilepdf
-            Delete(sfileJson)
-            My.Computer.FileSystem.WriteAllBytes(sfileJson, System.Convert.FromBase64String(sb64), False)
+            Dim sfilebase As String = sfileXls
+            Delete(sfileCsv)
+            My.Computer.FileSystem.WriteAllBytes(sfileCsv, System.Convert.FromBase64String(sb64), False)
             Do
                 Try
-                    If My.Computer.FileSystem.FileExists(sfilepdf) Then My.Computer.FileSystem.DeleteFile(sfilepdf)
+                    If My.Computer.FileSystem.FileExists(sfileXls) Then My.Computer.FileSystem.DeleteFile(sfileXls)
                 Catch ex As Exception
                     nbAttempt += 1
-                    sfilepdf = sfilebase.Insert(sfilebase.Length - System.IO.Path.GetExtension(sfilebase).Length, "~" & nbAttempt)
+                    sfileXls = sfilebase.Insert(sfilebase.Length - System.IO.Path.GetExtension(sfilebase).Length, "~" & nbAttempt)
                     Continue Do
                 End Try
                 Exit Do
             Loop
-            My.Computer.FileSystem.CopyFile(Application.StartupPath & "\models\" & sfileArray(1), sfilepdf)
-            If Environment.OSVersion.Platform = PlatformID.Unix Then Process.Start("xdg-open", Chr(34) & sfilepdf.Replace("\", "/") & Chr(34)) Else Process.Start(sfilepdf)
+            My.Computer.FileSystem.CopyFile(Application.StartupPath & "\models\" & sfileArray(1), sfileXls)
+            If Environment.OSVersion.Platform = PlatformID.Unix Then Process.Start("xdg-open", Chr(34) & sfileXls.Replace("\", "/") & Chr(34)) Else Process.Start(sfileXls)
         End If
     End Sub
     Private Sub launchPdf()
@@ -182,8 +182,8 @@ EndWithError:
         mPDF.Close()
         WebBrowser1.Focus()
         If Not (Dir$(jpeg, FileAttribute.Normal) = "") Then
-            Dim sx As String = System.Convert.ToBase64String(My.Computer.FileSystem.ReadAllBytes(jpeg))
-            WebBrowser1.Document.InvokeScript("rasterFromEncodedImage", New Object() {sx})
+            Dim sb64 As String = System.Convert.ToBase64String(My.Computer.FileSystem.ReadAllBytes(jpeg))
+            WebBrowser1.Document.InvokeScript("rasterFromEncodedImage", New Object() {sb64})
         End If
     End Sub
     Private Sub exitPDF()
@@ -263,7 +263,7 @@ EndWithError:
         Dim sNomJPEGtmp  As String ' Nom jpeg çà retirer
         Dim sNomJPEGtmp2  As String ' Nom jpeg qui remplace
 
-        Dim self As Long
+        Dim hfile As Long
         Dim sBat As String
         Dim sBatFile As String
         Dim i As Long
@@ -283,16 +283,16 @@ EndWithError:
         '-------------------------------------------------
         sBatFile = Application.StartupPath & "\pdf_to_jpeg.bat"
         ' Get a free file number.
-        self = FreeFile()
+        hfile = FreeFile()
 
-        FileOpen(self, sBatFile, OpenMode.Output)
+        FileOpen(hfile, sBatFile, OpenMode.Output)
         sBat = appPdf2JpegCommand
         sBat = sBat.Replace("$pdf", Quoted(sNomPDFcourt))
         sBat = sBat.Replace("$jpg", Quoted(sNomJPEG))
-        Print(self, sBat)
+        Print(hfile, sBat)
 
         ' Fermer le fichier.
-        FileClose(self)
+        FileClose(hfile)
         ' 80 - Exécuter le .BAT
         ' - - - - - - - - - - -
         ExecBatch(sBatFile)
