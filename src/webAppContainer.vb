@@ -201,7 +201,7 @@ EndWithError:
     Private Function ShortName(ByVal sFileName As String) As String
         Dim lBufferLen As Integer
         Dim sBuffer As New System.Text.StringBuilder(255) 'create the string buffer
-        lBufferLen = GetShortPathName(sFileName, sBuffer, 255)
+        lBufferLen = GetShortPathName(sFileName, sBuffer, sBuffer.Capacity)
         If lBufferLen <> 0 Then ' It's OK
             ShortName = sBuffer.ToString
         Else
