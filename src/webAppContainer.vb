@@ -268,10 +268,10 @@ EndWithError:
         Dim sBatFile As String
         Dim i As Long
 
-        ' 0:26 - Transformer le nom PDF en nom court
+        ' Transformer le nom PDF en nom court
         sNomPDFcourt = ShortName(sPDForg)
 
-        ' 0:28 - Prévoir un jpeg qui porte le nom du PDF
+        ' Prévoir un jpeg qui porte le nom du PDF
         ' mais avec extension .JPG
         '---------------------------
         sNomJPEG = Replace(sNomPDFcourt, ".pdf", ".jpg", , , vbTextCompare)
@@ -279,7 +279,7 @@ EndWithError:
         Delete(Replace(sFileJpeg, ".jpg", "*.jpg", , , vbTextCompare))
         sNomJPEGtst = sNomJPEG
 
-        ' 0:29 - Créer le .BAT de conversion et l'exécuter
+        ' Créer le .BAT de conversion et l'exécuter
         '-------------------------------------------------
         sBatFile = Application.StartupPath & "\pdf_to_jpeg.bat"
         ' Get a free file number.
@@ -293,16 +293,16 @@ EndWithError:
 
         ' Fermer le fichier.
         FileClose(hfile)
-        ' 80 - Exécuter le .BAT
+        ' Exécuter le .BAT
         ' - - - - - - - - - - -
         ExecBatch(sBatFile)
 
-        ' 0:31 - Est-ce qu'il existe des pages ?
+        ' Est-ce qu'il existe des pages ?
         '----------------------------------------
         sNomJPEG = Replace(sNomJPEG, ".jpg", "*.jpg", , , vbTextCompare)
         sFileJpeg = Replace(sFileJpeg, ".jpg", "*.jpg", , , vbTextCompare)
 
-        ' 0:32 - Évaluer l'ordre des jpegs
+        ' Évaluer l'ordre des jpegs
         '---------------------------------
         voirAussi = Dir$(sNomJPEG, FileAttribute.Normal)
         If voirAussi <> "" Then
@@ -310,7 +310,7 @@ EndWithError:
             If InStr(1, sNomJPEGtst, voirAussi, vbTextCompare) = 0 Then iOrdre = 1 Else iOrdre = 0
 
 
-            ' 0:33 - Processus de rotation
+            ' Processus de rotation
             '-----------------------------
             sNomJPEGtmp2 = ""
             For i = iOrdre To 1000
