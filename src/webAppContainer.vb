@@ -259,7 +259,7 @@ EndWithError:
         Dim sFileJpeg As String
         Dim iOrdre As Integer
         Dim sNomJPEGcomp As String ' Jpeg complémentaire
-        Dim sNomJPEGtst As String  'Test si jpeg généré par la version complète de GO-SCRIPT
+        Dim sNomJPEGtst As String  'Test si jpeg généré par la version complète de Ghostscript
         Dim sNomJPEGtmp  As String ' Nom jpeg çà retirer
         Dim sNomJPEGtmp2  As String ' Nom jpeg qui remplace
 
