@@ -3,7 +3,7 @@ Public Class pdfPageSelector
     Event exitForm()
     Public Function loadPDFpages(pdf As String) As Boolean
         Dim i As Integer
-        Dim titleDataBuffer, jpeg As String
+        Dim xmlFile, jpeg As String
 
         Dim scrollerWidth As Single = 500
         Dim scrollerHeight As Single = 700
@@ -11,10 +11,10 @@ Public Class pdfPageSelector
         ' image files start with.
         pdf = Replace(pdf, ".pdf", "", , , CompareMethod.Text)
         '-----------------------------------------------------------
-        ' Load the XML Feed file
-        titleDataBuffer = Application.StartupPath & "\nav\pdfpages.xml"
+        ' Write the XML feed file
+        xmlFile = Application.StartupPath & "\nav\pdfpages.xml"
         Dim TitleData As Long = FreeFile()
-        FileOpen(TitleData, titleDataBuffer, OpenMode.Output)
+        FileOpen(TitleData, xmlFile, OpenMode.Output)
         toXml(TitleData, "<?xml version=_'1.0_' encoding=_'ISO-8859-1_' ?>")
         toXml(TitleData, "<news_ticker>")
         '-----------------------------------------------------------
